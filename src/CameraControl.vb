@@ -186,7 +186,7 @@ Module CameraControl
     ''' Declare marshals this String as ANSI by default. The disposition and access arguments take
     ''' EDSFileCreateDisposition and EDSAccess values as Integers.
     ''' </summary>
-    Public Declare Function EdsCreateFileStream Lib "EDSDK.dll" (ByRef inFileName As String, ByVal inCreateDisposition As Integer, ByVal inDesiredAccess As Integer, ByRef outStream As IntPtr) As Integer
+    Public Declare Function EdsCreateFileStream Lib "EDSDK.dll" (ByVal inFileName As String, ByVal inCreateDisposition As Integer, ByVal inDesiredAccess As Integer, ByRef outStream As IntPtr) As Integer
 
     Public Declare Function EdsCreateMemoryStream Lib "EDSDK.dll" (ByVal inBufferSize As Integer, ByRef outStream As IntPtr) As Integer
 

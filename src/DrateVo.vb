@@ -438,8 +438,9 @@ Public Class DrateVo
         'Now that we have a camera, lets open a session
         Dim err As Integer
         err = EdsOpenSession(camera_handle)
+        session_opened = err = EDS_ERR_OK
 
-        Return err = EDS_ERR_OK
+        Return session_opened
     End Function
     Private Sub closeSession()
         On Error Resume Next
