@@ -3,7 +3,8 @@ Imports System.Reflection
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Does a host's part in the tests: a form with one DrateVo on it, and a message loop.
+''' Does a host's part in the tests: a form (or another host window) with DrateVo on it, and a
+''' message loop.
 ''' </summary>
 Module Host
 
@@ -44,10 +45,7 @@ Module Host
 
     Sub Pump(ByVal milliseconds As Integer)
         Dim deadline As Date = Now.AddMilliseconds(milliseconds)
-        Do While Now < deadline
-            Application.DoEvents()
-            Threading.Thread.Sleep(10)
-        Loop
+        PumpUntil(Function() Now >= deadline)
     End Sub
 
     ''' <summary>
