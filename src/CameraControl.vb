@@ -211,7 +211,7 @@ Module CameraControl
     ''' <summary>
     ''' outPropertyData must point to a caller-owned buffer of at least inPropertySize bytes.
     ''' </summary>
-    Public Declare Function EdsGetPropertyData Lib "EDSDK.dll" (ByVal inRef As IntPtr, ByVal inPropertyID As Integer, ByVal inParam As Integer, ByVal inPropertySize As Integer, ByVal outPropertyData As IntPtr) As Long
+    Public Declare Function EdsGetPropertyData Lib "EDSDK.dll" (ByVal inRef As IntPtr, ByVal inPropertyID As Integer, ByVal inParam As Integer, ByVal inPropertySize As Integer, ByVal outPropertyData As IntPtr) As Integer
 
     ''' <summary>
     ''' The loader appends .dll to a library name that has no extension, so this loads the same

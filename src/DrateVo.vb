@@ -149,7 +149,7 @@ Public Class DrateVo
         'set the property saving capacity so multiple images can be saved without a save to PC
         If Not setCameraProperty(EDS_PROPID_SaveTo, EdsSaveTo_Host) Then cmdTakePicture.Enabled = False : Exit Sub
         ' set the capacity of the camera card so multiple images can be saved
-        If setCapacity() Then cmdTakePicture.Enabled = False : Exit Sub
+        If Not setCapacity() Then cmdTakePicture.Enabled = False : Exit Sub
         'start the live view
         startLiveView()
     End Sub
@@ -371,6 +371,7 @@ Public Class DrateVo
         cap.bytesPerSector = &H1000
         cap.reset = 1
         err = EdsSetCapacity(camera_handle, cap)
+        Return err = EDS_ERR_OK
     End Function
     Private Function startLiveView() As Boolean
         On Error Resume Next
@@ -562,7 +563,6 @@ Public Class DrateVo
         ' release items    
         If Not stream_ = 0 Then EdsRelease(stream_)
         If Not evf_image_ref = 0 Then EdsRelease(evf_image_ref)
-        If Not evf_data_pointer = 0 Then EdsRelease(evf_data_pointer)
 
         Return err = EDS_ERR_OK
 
@@ -587,8 +587,11 @@ Public Class DrateVo
 
         Marshal.Copy(Image_stream_pointer, imageBytes, 0, length_)
 
+        ' The image reads from memstream for as long as it is shown; the frame it replaces is
+        ' disposed.
+        Dim previous_image As Image = picLiveView.Image
         picLiveView.Image = Image.FromStream(memstream)
-        memstream.Dispose()
+        If previous_image IsNot Nothing Then previous_image.Dispose()
     End Sub
 #Region " Event handlers "
 
@@ -669,9 +672,10 @@ Public Class DrateVo
         On Error Resume Next
         ' Live view is stopped before the shot is taken.
         endLiveView()
-        ' On the first click there is no image yet, so this throws, and On Error Resume Next skips
-        ' to the capture.
+        ' On the first click there is no image yet, so Dispose throws, and On Error Resume Next
+        ' goes on to the next line.
         PictureBox1.Image.Dispose()
+        PictureBox1.Image = Nothing
         takePicture(0)
     End Sub
 

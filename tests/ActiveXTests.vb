@@ -75,6 +75,13 @@ Public Class ActiveXTests
         Dim thrown = Assert.Throws(Of TargetInvocationException)(Sub() ComFunction(Of Runtime.InteropServices.ComRegisterFunctionAttribute).Invoke(Nothing, {Nothing}))
         Assert.IsType(Of ComRegistrationException)(thrown.InnerException)
         Assert.IsType(Of NullReferenceException)(thrown.InnerException.InnerException)
+        ' It crosses an application domain boundary serialized, cause and all.
+        Using stream As New IO.MemoryStream()
+            Dim formatter As New Runtime.Serialization.Formatters.Binary.BinaryFormatter()
+            formatter.Serialize(stream, thrown.InnerException)
+            stream.Position = 0
+            Assert.IsType(Of NullReferenceException)(CType(formatter.Deserialize(stream), Exception).InnerException)
+        End Using
     End Sub
 
     ''' <summary>DrateVo's method with the given attribute, as regasm finds it.</summary>

@@ -58,8 +58,12 @@ Public Class CameraTests
     <Fact>
     Sub LiveViewShowsANewFrameEachTick()
         Start(photo)
+        WaitForNewFrame()
         For frame As Integer = 1 To 3
+            Dim shown As Image = control.picLiveView.Image
             WaitForNewFrame()
+            ' The frame that was replaced has been disposed.
+            Assert.Throws(Of ArgumentException)(Function() shown.Width)
         Next
     End Sub
 
@@ -97,8 +101,11 @@ Public Class CameraTests
 
     <Fact>
     Sub APathInAMissingFolderSavesNothingAndLiveViewRestarts()
-        Dim missing As String = Path.Combine(folder, "missing", "photo.bmp")
+        Dim missing As String = Path.Combine(Directory.CreateDirectory(Path.Combine(folder, "missing")).FullName, "photo.bmp")
         Start(missing)
+        Assert.Empty(CloseMessageBoxes(AddressOf control.cmdTakePicture.PerformClick))
+        ' The folder goes missing after a first photo, which the Photo box then no longer shows.
+        Directory.Delete(Path.GetDirectoryName(missing), True)
         Assert.Empty(CloseMessageBoxes(AddressOf control.cmdTakePicture.PerformClick))
         Assert.False(File.Exists(missing))
         Assert.Null(control.PictureBox1.Image)
