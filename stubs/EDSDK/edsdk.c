@@ -45,9 +45,7 @@ typedef struct {
     EdsCapacity capacity;
     int object_event;
     ObjectEventHandler object_handler;
-    PropertyEventHandler property_handler;
-    StateEventHandler state_handler;
-    void *object_context, *property_context, *state_context;
+    void *object_context;
 } Camera;
 
 enum Kind { CAMERA_LIST, CAMERA, FILE_STREAM, MEMORY_STREAM, EVF_IMAGE, DIRECTORY_ITEM };
@@ -225,22 +223,15 @@ int EdsSetObjectEventHandler(void *inCameraRef, int inEvent, ObjectEventHandler 
     return ERR_OK;
 }
 
+/* This camera raises no property or state events, so those handlers are accepted and not kept. */
 int EdsSetPropertyEventHandler(void *inCameraRef, int inEvent, PropertyEventHandler inHandler, int inContext)
 {
-    Object *camera = find(inCameraRef, CAMERA);
-    if (!camera) return ERR_INVALID_HANDLE;
-    camera->camera->property_handler = inHandler;
-    camera->camera->property_context = (void *)(intptr_t)inContext;
-    return ERR_OK;
+    return find(inCameraRef, CAMERA) ? ERR_OK : ERR_INVALID_HANDLE;
 }
 
 int EdsSetCameraStateEventHandler(void *inCameraRef, int inEvent, StateEventHandler inHandler, int inContext)
 {
-    Object *camera = find(inCameraRef, CAMERA);
-    if (!camera) return ERR_INVALID_HANDLE;
-    camera->camera->state_handler = inHandler;
-    camera->camera->state_context = (void *)(intptr_t)inContext;
-    return ERR_OK;
+    return find(inCameraRef, CAMERA) ? ERR_OK : ERR_INVALID_HANDLE;
 }
 
 int EdsSetPropertyData(void *inRef, int inPropertyID, int inParam, int inPropertySize, const void *inPropertyData)
