@@ -498,7 +498,7 @@ Public Class DrateVo
         Dim stream_ As IntPtr
 
         If err = EDS_ERR_OK Then
-            err = EdsCreateFileStream(info.szFileName, 1, 2, stream_)
+            err = EdsCreateFileStream(info.szFileName, EDSFileCreateDisposition.EDS_FCD_CREATE_ALWAYS, EDSAccess.EDS_ACCESS_READ_WRITE, stream_)
         End If
 
         ' Download image
