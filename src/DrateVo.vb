@@ -147,7 +147,7 @@ Public Class DrateVo
         'opens the session for the camera
         If Not openSession() Then cmdTakePicture.Enabled = False : Exit Sub
         'set the property saving capacity so multiple images can be saved without a save to PC
-        If Not setCameraProperty(EDS_PROPID_SaveTo, EdsSaveTo_Host) Then cmdTakePicture.Enabled = False : Exit Sub
+        If Not setCameraProperty(EDS_PROPERTY_ID_SAVE_TO, EdsSaveTo.EDS_SAVE_TO_HOST) Then cmdTakePicture.Enabled = False : Exit Sub
         ' set the capacity of the camera card so multiple images can be saved
         If Not setCapacity() Then cmdTakePicture.Enabled = False : Exit Sub
         'start the live view
@@ -378,11 +378,11 @@ Public Class DrateVo
 
         ' Evf mode is set before the output device. If either step fails, the timer is never
         ' started.
-        If Not setCameraProperty(EDS_PROPID_Evf_Mode, &H1) Then
+        If Not setCameraProperty(EDS_PROPERTY_ID_EVF_MODE, &H1) Then
             MsgBox("evf mode not set")
             Exit Function
         End If
-        If Not setCameraProperty(EDS_PROPID_Evf_OutputDevice, EvfOutputDevice_PC) Then
+        If Not setCameraProperty(EDS_PROPERTY_ID_EVF_OUTPUT_DEVICE, EdsEVFOutputDevice.EDS_EVFOD_PC) Then
             MsgBox("unable to start live mode")
             Exit Function
         End If
@@ -397,7 +397,7 @@ Public Class DrateVo
         ' off.
         tmrliveData.Stop()
         ' An output device of 0 turns off live output to the PC.
-        If Not setCameraProperty(EDS_PROPID_Evf_OutputDevice, 0, err) Then
+        If Not setCameraProperty(EDS_PROPERTY_ID_EVF_OUTPUT_DEVICE, 0, err) Then
             MsgBox("error ending live view " & err)
         End If
         Return True
@@ -408,14 +408,14 @@ Public Class DrateVo
 
         Dim err As Long
         err = EdsSetObjectEventHandler(camera_handle, _
-                                      kEdsObjectEvent_All, _
+                                      EDS_OBJECT_EVENT_ALL, _
                                       inObjectEventHandler, _
                                       0)
 
 
         If err = EDS_ERR_OK Then
             err = EdsSetPropertyEventHandler(camera_handle, _
-                                                kEdsPropertyEvent_All, _
+                                                EDS_PROPERTY_EVENT_ALL, _
                                                 inPropertyEventHandler, _
                                                 0)
 
@@ -423,7 +423,7 @@ Public Class DrateVo
 
         If err = EDS_ERR_OK Then
             err = EdsSetCameraStateEventHandler(camera_handle, _
-                                                kEdsStateEvent_All, _
+                                                EDS_STATE_EVENT_ALL, _
                                                 inStateEventHandler, _
                                                 0)
 
@@ -463,7 +463,7 @@ Public Class DrateVo
             'set return result
             takePicture = True
             'now take the picture
-            err = EdsSendCommand(camera_handle, kEdsCameraCommand_TakePicture, 0)
+            err = EdsSendCommand(camera_handle, EDSCameraCommand.EDS_CC_TAKE_PICTURE, 0)
         End If
 
         ' check for errors
@@ -613,7 +613,7 @@ Public Class DrateVo
 
         Select Case inEvent
 
-            Case kEdsObjectEvent_DirItemRequestTransfer
+            Case EDS_OBJECT_EVENT_ITEM_REQUEST_TRANSFER
                 If saveImageFromCamera(inRef) Then
 
                     displayCapturedImage()
@@ -696,31 +696,6 @@ Public Class DrateVo
         cmdTakePicture.Focus()
 
     End Sub
-
-#End Region
-
-#Region "Constants"
-    ' Camera Commands
-    Private Const kEdsCameraCommand_TakePicture As Integer = &H0
-
-    ' Errors
-    Private Const EDS_ERR_OK As Integer = &H0
-    Private Const EDS_ERR_DEVICE_NOT_FOUND As Integer = &H80
-    Private Const EDS_ERR_DEVICE_BUSY As Integer = &H81
-
-    ' Properties
-    Private Const EDS_PROPID_SaveTo As Integer = &HB
-    Private Const EDS_PROPID_Evf_Mode As Integer = &H501
-    Private Const EDS_PROPID_Evf_OutputDevice As Integer = &H500
-
-    Private Const EdsSaveTo_Host As Integer = 2
-    Private Const EvfOutputDevice_PC As Integer = 2
-
-    ' Event related 
-    Private Const kEdsObjectEvent_All As Integer = &H200
-    Private Const kEdsObjectEvent_DirItemRequestTransfer As Integer = &H208
-    Private Const kEdsPropertyEvent_All As Integer = &H100
-    Private Const kEdsStateEvent_All As Integer = &H300
 
 #End Region
 End Class
