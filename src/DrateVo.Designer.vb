@@ -21,12 +21,12 @@ Partial Class DrateVo
     Private Sub InitializeComponent()
         Me.components = New System.ComponentModel.Container()
         Me.cmdTakePicture = New System.Windows.Forms.Button()
-        Me.PictureBox1 = New System.Windows.Forms.PictureBox()
+        Me.picPhoto = New System.Windows.Forms.PictureBox()
         Me.picLiveView = New System.Windows.Forms.PictureBox()
         Me.Label1 = New System.Windows.Forms.Label()
         Me.Label2 = New System.Windows.Forms.Label()
         Me.tmrliveData = New System.Windows.Forms.Timer(Me.components)
-        CType(Me.PictureBox1, System.ComponentModel.ISupportInitialize).BeginInit()
+        CType(Me.picPhoto, System.ComponentModel.ISupportInitialize).BeginInit()
         CType(Me.picLiveView, System.ComponentModel.ISupportInitialize).BeginInit()
         Me.SuspendLayout()
         '
@@ -41,16 +41,16 @@ Partial Class DrateVo
         Me.cmdTakePicture.Text = "Take Picture"
         Me.cmdTakePicture.UseVisualStyleBackColor = True
         '
-        'PictureBox1
+        'picPhoto
         '
-        Me.PictureBox1.BackColor = System.Drawing.SystemColors.ButtonHighlight
-        Me.PictureBox1.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
-        Me.PictureBox1.Location = New System.Drawing.Point(304, 24)
-        Me.PictureBox1.Name = "PictureBox1"
-        Me.PictureBox1.Size = New System.Drawing.Size(295, 195)
-        Me.PictureBox1.SizeMode = System.Windows.Forms.PictureBoxSizeMode.StretchImage
-        Me.PictureBox1.TabIndex = 1
-        Me.PictureBox1.TabStop = False
+        Me.picPhoto.BackColor = System.Drawing.SystemColors.ButtonHighlight
+        Me.picPhoto.BorderStyle = System.Windows.Forms.BorderStyle.FixedSingle
+        Me.picPhoto.Location = New System.Drawing.Point(304, 24)
+        Me.picPhoto.Name = "picPhoto"
+        Me.picPhoto.Size = New System.Drawing.Size(295, 195)
+        Me.picPhoto.SizeMode = System.Windows.Forms.PictureBoxSizeMode.StretchImage
+        Me.picPhoto.TabIndex = 1
+        Me.picPhoto.TabStop = False
         '
         'picLiveView
         '
@@ -94,18 +94,18 @@ Partial Class DrateVo
         Me.Controls.Add(Me.Label2)
         Me.Controls.Add(Me.Label1)
         Me.Controls.Add(Me.picLiveView)
-        Me.Controls.Add(Me.PictureBox1)
+        Me.Controls.Add(Me.picPhoto)
         Me.Controls.Add(Me.cmdTakePicture)
         Me.Name = "InteropUserControl"
         Me.Size = New System.Drawing.Size(600, 278)
-        CType(Me.PictureBox1, System.ComponentModel.ISupportInitialize).EndInit()
+        CType(Me.picPhoto, System.ComponentModel.ISupportInitialize).EndInit()
         CType(Me.picLiveView, System.ComponentModel.ISupportInitialize).EndInit()
         Me.ResumeLayout(False)
         Me.PerformLayout()
 
     End Sub
     Friend WithEvents cmdTakePicture As System.Windows.Forms.Button
-    Friend WithEvents PictureBox1 As System.Windows.Forms.PictureBox
+    Friend WithEvents picPhoto As System.Windows.Forms.PictureBox
     Friend WithEvents picLiveView As System.Windows.Forms.PictureBox
     Friend WithEvents Label1 As System.Windows.Forms.Label
     Friend WithEvents Label2 As System.Windows.Forms.Label

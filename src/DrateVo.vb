@@ -572,7 +572,7 @@ Public Class DrateVo
         On Error Resume Next
         ' Image.FromFile keeps the file locked while the image is shown, which is why the click
         ' handler disposes the old image before the next capture writes to the same path.
-        PictureBox1.Image = Image.FromFile(file_name)
+        picPhoto.Image = Image.FromFile(file_name)
     End Sub
 
     Private Sub displayLiveView(ByVal Image_stream_pointer As IntPtr, ByVal length_ As Integer)
@@ -674,8 +674,8 @@ Public Class DrateVo
         endLiveView()
         ' On the first click there is no image yet, so Dispose throws, and On Error Resume Next
         ' goes on to the next line.
-        PictureBox1.Image.Dispose()
-        PictureBox1.Image = Nothing
+        picPhoto.Image.Dispose()
+        picPhoto.Image = Nothing
         takePicture(0)
     End Sub
 

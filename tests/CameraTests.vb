@@ -88,14 +88,14 @@ Public Class CameraTests
         Start(photo)
         Assert.Empty(CloseMessageBoxes(AddressOf control.cmdTakePicture.PerformClick))
         Dim first As Byte() = File.ReadAllBytes(photo)
-        Assert.Equal(New Size(320, 240), control.PictureBox1.Image.Size)
-        Assert.Equal(Bytes(Image.FromStream(New MemoryStream(first))), Bytes(control.PictureBox1.Image))
+        Assert.Equal(New Size(320, 240), control.picPhoto.Image.Size)
+        Assert.Equal(Bytes(Image.FromStream(New MemoryStream(first))), Bytes(control.picPhoto.Image))
         WaitForNewFrame()
 
         Assert.Empty(CloseMessageBoxes(AddressOf control.cmdTakePicture.PerformClick))
         Dim second As Byte() = File.ReadAllBytes(photo)
         Assert.NotEqual(first, second)
-        Assert.Equal(Bytes(Image.FromStream(New MemoryStream(second))), Bytes(control.PictureBox1.Image))
+        Assert.Equal(Bytes(Image.FromStream(New MemoryStream(second))), Bytes(control.picPhoto.Image))
         WaitForNewFrame()
     End Sub
 
@@ -108,7 +108,7 @@ Public Class CameraTests
         Directory.Delete(Path.GetDirectoryName(missing), True)
         Assert.Empty(CloseMessageBoxes(AddressOf control.cmdTakePicture.PerformClick))
         Assert.False(File.Exists(missing))
-        Assert.Null(control.PictureBox1.Image)
+        Assert.Null(control.picPhoto.Image)
         WaitForNewFrame()
     End Sub
 
