@@ -214,10 +214,9 @@ Module CameraControl
     Public Declare Function EdsGetPropertyData Lib "EDSDK.dll" (ByVal inRef As IntPtr, ByVal inPropertyID As Integer, ByVal inParam As Integer, ByVal inPropertySize As Integer, ByVal outPropertyData As IntPtr) As Integer
 
     ''' <summary>
-    ''' The loader appends .dll to a library name that has no extension, so this loads the same
-    ''' EDSDK.dll. The structure is passed by value.
+    ''' The structure is passed by value.
     ''' </summary>
-    Public Declare Function EdsSetCapacity Lib "EDSDK" (ByVal inCameraRef As IntPtr, ByVal inCapacity As EdsCapacity) As Integer
+    Public Declare Function EdsSetCapacity Lib "EDSDK.dll" (ByVal inCameraRef As IntPtr, ByVal inCapacity As EdsCapacity) As Integer
 
     Public Declare Function EdsGetPointer Lib "EDSDK.dll" (ByVal inStream As IntPtr, ByRef outPointer As IntPtr) As Integer
 
