@@ -272,15 +272,15 @@ Public Class DrateVo
         ' initialize SDK
         '================
         ' call the function to initialise the library in EDSDK.dll
-        Dim temp As Integer
+        Dim err As Integer
 
         On Error Resume Next
 
-        temp = EdsInitializeSDK()
+        err = EdsInitializeSDK()
 
         ' is_sdk_loaded becomes True only on success, so terminateSDK calls EdsTerminateSDK only
         ' after a successful init.
-        If temp = EDS_ERR_OK Then
+        If err = EDS_ERR_OK Then
             is_sdk_loaded = True
         End If
 
